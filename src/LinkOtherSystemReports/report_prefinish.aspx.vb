@@ -10,7 +10,7 @@ Imports BackOfficeSettingSQL.BackOfficeSettingWebUtil
 Imports POSBackOfficeReport
 Imports POSBackOfficeReport.BackOfficeReport
 
-Partial Class Reports_Report_Prefinish
+Partial Public Class Reports_Report_Prefinish
     Inherits System.Web.UI.Page
 
     Protected WithEvents Head1 As Global.System.Web.UI.HtmlControls.HtmlHead
@@ -142,6 +142,7 @@ Partial Class Reports_Report_Prefinish
             Session("LangID") = 1
         End If
         strLang = "lang" & Session("LangID").ToString
+        strLangColumnName = strLang
 
         dtLangData = GetLanguageDataTable(ResourceFile, LanguageFileName, LanguageNodes, 1) ' ไม่ต้อง Add Node
     End Sub

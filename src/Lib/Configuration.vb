@@ -23,7 +23,7 @@ Namespace BackOfficeClass.Configuration
         Public Function GetProductLevelAccess(ByVal productLevelID As Integer, ByVal staffRole As Object, ByVal objCnn As MySqlConnection) As DataTable
             Return New CDBUtil().List("SELECT p.ProductLevelID, p.ProductLevelCode, p.ProductLevelName FROM ProductLevel p " & _
                 "JOIN StaffRoleAccess a ON a.ProductLevelID = p.ProductLevelID WHERE a.StaffRoleID = @p0 AND (@p1 = -99 OR p.ProductLevelID = @p1) " & _
-                "ORDER BY p.ProductLevelID", objCnn, staffRole, productLevelID)
+                "ORDER BY p.ProductLevelCode", objCnn, staffRole, productLevelID)
         End Function
     End Class
 

@@ -73,6 +73,14 @@ Public Class ReportPageTests
         Return result
     End Function
 
+    Private Shared Function Fields(ByVal ParamArray pairs() As String) As Dictionary(Of String, String)
+        Dim result As New Dictionary(Of String, String)
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            result(pairs(i)) = pairs(i + 1)
+        Next
+        Return result
+    End Function
+
     Private Shared Function Options(ByVal html As String, ByVal combo As String) As String
         Dim list As String = Regex.Match(html, "id=""" & combo & """>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
         Return String.Join("|", Regex.Matches(list, "<option (selected=""selected"" )?value=""\d+"">([^<]*)").Select(Function(m) If(m.Groups(1).Success, "*", "") & m.Groups(2).Value))
@@ -106,7 +114,66 @@ Public Class ReportPageTests
 
     <Fact>
     Public Sub PickGroup_RefillsTheDepartments()
-        Dim html As String = Post(SignIn(9), New Dictionary(Of String, String) From {{"__EVENTTARGET", "cboMaterialGroup"}, {"cboMaterialGroup", "901"}}).Content.ReadAsStringAsync().Result
+        Dim html As String = Post(SignIn(9), Fields("__EVENTTARGET", "cboMaterialGroup", "cboMaterialGroup", "901")).Content.ReadAsStringAsync().Result
         Assert.Equal("---- All Dept ----|TD Meat|TD Sauce", Options(html, "cboMaterialDept"))
+    End Sub
+
+    <Fact>
+    Public Sub View_Month_ShowsEachMaterialsTotalOfThatMonthOnly()
+        Dim html As String = View(SignIn(9), Fields("cboShopInfo", "901", "cboMonthlyMonth", "3", "cboMonthlyYear", Y))
+        Assert.Equal({"Code|Material|Unit|Amount", "TM1|Paste|kg|3.00", "TM2|Ball|pc|16.00", "TM3|Syrup|l|32.00"}, Rows(html))
+        Assert.Contains(">Prefinish By Material : T1 - Test One (March " & Y & ")<", html)
+        Assert.Matches(">Report created on \d\d \w+ \d{4} \d\d:\d\d:\d\d<", html)
+    End Sub
+
+    <Fact>
+    Public Sub View_DateRangeByDate_CoversTheFirstAndLastDaysWholeAndSplitsByDate()
+        Dim html As String = View(SignIn(9), Fields("cboShopInfo", "901", "period", "optDateRange", "chkDisplayByDate", "on",
+            "cboRangeStartDay", "1", "cboRangeStartMonth", "3", "cboRangeStartYear", Y, "cboRangeEndDay", "31", "cboRangeEndMonth", "3", "cboRangeEndYear", Y))
+        Assert.Equal({"Date|Code|Material|Unit|Amount", Y & "-03-01|TM1|Paste|kg|1.00", Y & "-03-15|TM2|Ball|pc|16.00",
+            Y & "-03-15|TM3|Syrup|l|32.00", Y & "-03-31|TM1|Paste|kg|2.00"}, Rows(html))
+        Assert.Contains(" By Date : T1 - Test One (01 March " & Y & "-31 March " & Y & ")<", html)
+    End Sub
+
+    <Fact>
+    Public Sub View_GroupAndDepartment_LeaveOutTheOthers()
+        Dim picked As String = Post(SignIn(9), Fields("__EVENTTARGET", "cboMaterialGroup", "cboMaterialGroup", "901")).Content.ReadAsStringAsync().Result
+        Dim month As Dictionary(Of String, String) = Fields("cboShopInfo", "901", "cboMonthlyMonth", "3", "cboMonthlyYear", Y)
+        Assert.Equal({"Code|Material|Unit|Amount", "TM1|Paste|kg|3.00", "TM2|Ball|pc|16.00"}, Rows(View(picked, month)))
+        month("cboMaterialDept") = "902"
+        Assert.Equal({"Code|Material|Unit|Amount", "TM2|Ball|pc|16.00"}, Rows(View(picked, month)))
+    End Sub
+
+    <Fact>
+    Public Sub View_QueryStringDates_OverrideTheCombosAndEndBeforeToDate()
+        Dim url As String = Page & "?fromDate=" & Y & "-03-15&toDate=" & Y & "-04-01"
+        Dim html As String = View(SignIn(9, url), Fields("cboShopInfo", "901"), url)
+        Assert.Equal({"Code|Material|Unit|Amount", "TM1|Paste|kg|2.00", "TM2|Ball|pc|16.00", "TM3|Syrup|l|32.00"}, Rows(html))
+        Assert.Contains("(15 March " & Y & "-01 April " & Y & ")<", html)
+    End Sub
+
+    <Fact>
+    Public Sub View_ImpossibleDate_SaysInvalidSelectDate()
+        Dim html As String = View(SignIn(9), Fields("period", "optDateRange", "cboRangeStartDay", "31", "cboRangeStartMonth", "2"))
+        Assert.Contains(">Invalid Select Date<", html)
+        Assert.Empty(Rows(html))
+    End Sub
+
+    <Fact>
+    Public Sub Export_SendsTheLastViewedReportAsAnExcelFile()
+        Dim viewed As String = View(SignIn(9), Fields("cboShopInfo", "901", "cboMonthlyMonth", "3", "cboMonthlyYear", Y))
+        Dim file As HttpResponseMessage = Post(viewed, Fields("__EVENTTARGET", "cmdExportData"))
+        Assert.Equal("attachment", file.Content.Headers.ContentDisposition.DispositionType)
+        Assert.Matches("^PrefinishByMaterial\d{8}_\d{6}\.xls$", file.Content.Headers.ContentDisposition.FileName)
+        Assert.Equal("utf-8", file.Content.Headers.ContentType.CharSet)
+        Dim body As String = file.Content.ReadAsStringAsync().Result
+        Assert.Contains("table.report {", body)
+        Assert.Contains(">Prefinish By Material : T1 - Test One (March " & Y & ")<", body)
+        Assert.Contains(">Report created on ", body)
+        Assert.Contains("<td>TM2</td><td>Ball</td><td>pc</td><td align=""right"">16.00</td>", body)
+
+        ' A View that fails on its date leaves nothing for the export.
+        Dim failed As String = View(viewed, Fields("period", "optDateRange", "cboRangeStartDay", "31", "cboRangeStartMonth", "2"))
+        Assert.DoesNotContain("<table", Post(failed, Fields("__EVENTTARGET", "cmdExportData")).Content.ReadAsStringAsync().Result)
     End Sub
 End Class

@@ -150,6 +150,8 @@ Public Class ReportPageTests
         Dim html As String = View(SignIn(9, url), Fields("cboShopInfo", "901"), url)
         Assert.Equal({"Code|Material|Unit|Amount", "TM1|Paste|kg|2.00", "TM2|Ball|pc|16.00", "TM3|Syrup|l|32.00"}, Rows(html))
         Assert.Contains("(15 March " & Y & "-01 April " & Y & ")<", html)
+        url = Page & "?fromDate=x&toDate=" & Y & "-04-01"
+        Assert.Contains(">Invalid Select Date<", View(SignIn(9, url), Fields(), url))
     End Sub
 
     <Fact>

@@ -277,8 +277,13 @@ Partial Public Class Reports_Report_Prefinish
         ' current culture, and toDate is used as given, with no extra day added as in the range
         ' branch.
         If (Not Request.QueryString("fromDate") Is Nothing) And (Not Request.QueryString("todate") Is Nothing) Then
-            fromDate = CDate(Request.QueryString("fromdate"))
-            toDate = CDate(Request.QueryString("toDate"))
+            Try
+                fromDate = CDate(Request.QueryString("fromdate"))
+                toDate = CDate(Request.QueryString("toDate"))
+            Catch ex As Exception
+                errorMsg.InnerHtml = "Invalid Select Date"
+                Exit Sub
+            End Try
 
             Header = Header & "(" & fromDate.ToString("dd MMMM yyyy", displayInvc) & "-" & toDate.ToString("dd MMMM yyyy", displayInvc) & ")"
         Else

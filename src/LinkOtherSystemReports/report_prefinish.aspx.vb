@@ -84,7 +84,7 @@ Partial Public Class Reports_Report_Prefinish
 
                 dtLangDefault = getProp.GetLangData(999, 2, -1, Request)
 
-                SetLangaugeDataTable()
+                SetLanguageDataTable()
 
                 ' The combos are filled only on the first request; refilling on postback would
                 ' reset the user's selections kept in ViewState.
@@ -132,7 +132,7 @@ Partial Public Class Reports_Report_Prefinish
         Call SetDisplayYearCombo(cboRangeEndYear, dtLangDefault, langID, strCultureString)
     End Sub
 
-    Private Sub SetLangaugeDataTable()
+    Private Sub SetLanguageDataTable()
         Dim strLang As String
         Dim ResourceFile As String = Request.PhysicalApplicationPath
         Dim LanguageFileName As String = "Language01.xml"

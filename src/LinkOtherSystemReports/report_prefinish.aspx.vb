@@ -250,18 +250,15 @@ Partial Public Class Reports_Report_Prefinish
         Dim shopID As Integer
         Dim materialGroupID, materialDeptID, detailPage As String
 
-        Dim Util As New UtilityFunction
         ' FormatParam fills FormatObject, whose FullDateTimeFormat is needed for the creation
         ' caption below.
-        Dim dt As DataTable = Util.FormatParam(FormatObject, langID, objCnn)
-        Dim cinfoENG As CultureInfo = New CultureInfo(FormatObject.CultureString)
+        Call Util.FormatParam(FormatObject, langID, objCnn)
 
         ' Cleared first so that an early Exit Sub on a bad date leaves no earlier result for the
         ' export to send.
         Session("ReportResult") = ""
 
         Dim rp As BackOfficeReport
-        Dim strFileName As String
         Dim langPath As String
         Dim resultReport As String
 
@@ -349,8 +346,7 @@ Partial Public Class Reports_Report_Prefinish
 
         rp = New BackOfficeReport
 
-        langPath = Me.Util.GetLangPath(Request.PhysicalApplicationPath)
-        strFileName = ""
+        langPath = Util.GetLangPath(Request.PhysicalApplicationPath)
 
         resultReport = rp.PrefinishReport_ByMaterial(objCnn, GrayBGColor, AdminBGColor, _
                         Session("LangID"), fromDate, toDate, shopID, materialGroupID, materialDeptID, _

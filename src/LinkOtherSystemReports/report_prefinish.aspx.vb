@@ -133,7 +133,6 @@ Partial Public Class Reports_Report_Prefinish
     End Sub
 
     Private Sub SetLanguageDataTable()
-        Dim strLang As String
         Dim ResourceFile As String = Request.PhysicalApplicationPath
         Dim LanguageFileName As String = "Language01.xml"
         Dim LanguageNodes As Integer = 210
@@ -141,8 +140,7 @@ Partial Public Class Reports_Report_Prefinish
         If Session("LangID") Is Nothing Then
             Session("LangID") = 1
         End If
-        strLang = "lang" & Session("LangID").ToString
-        strLangColumnName = strLang
+        strLangColumnName = "lang" & Session("LangID").ToString
 
         dtLangData = GetLanguageDataTable(ResourceFile, LanguageFileName, LanguageNodes, 1) ' ไม่ต้อง Add Node
     End Sub

@@ -34,14 +34,13 @@ Namespace BackOfficeClass.Configuration
 
     Public Class UtilityFunction
         ''' <summary>
-        ''' Fills format from the Language row of langID and returns that row.
+        ''' Fills format from the Language row of langID.
         ''' </summary>
-        Public Function FormatParam(ByVal format As FormatClass, ByVal langID As Integer, ByVal objCnn As MySqlConnection) As DataTable
+        Public Sub FormatParam(ByVal format As FormatClass, ByVal langID As Integer, ByVal objCnn As MySqlConnection)
             Dim dt As DataTable = New CDBUtil().List("SELECT * FROM Language WHERE LangID = @p0", objCnn, langID)
             format.CultureString = dt.Rows(0).Item("CultureString")
             format.FullDateTimeFormat = dt.Rows(0).Item("FullDateTimeFormat")
-            Return dt
-        End Function
+        End Sub
 
         ''' <summary>
         ''' The folder of the reports' own language files.
